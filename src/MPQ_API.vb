@@ -116,7 +116,9 @@ Public Class MPQ_API
     Public Event AsyncResp(ByVal RespData() As Byte)
 
     ' used to count milliseconds
-    Public Declare Auto Function GetTickCount Lib "kernel32.dll" () As UInt32
+    Public Shared Function GetTickCount() As UInt32
+        Return CUInt(Environment.TickCount And &HFFFFFFFFL)
+    End Function
 
     Public Function Open(ByVal CommPort As String) As UInt32
         ' instantiate the object
