@@ -126,8 +126,7 @@ Public Class MPQProgrammer
                 Case Else
                     Reply(2) = RESP_BADCMD
             End Select
-        Catch ex As IndexOutOfRangeException
-            Reply.RemoveRange(3, Reply.Count - 3)
+        Catch ex As IndexOutOfRangeException ' a packet too short for its command
             Reply(2) = RESP_MISSPARAM
         End Try
         Return Reply.ToArray()
