@@ -144,19 +144,21 @@ Public Class MPQ_API
     Public Sub Comm_Response(ByVal Response() As Byte) Handles MyComm.NewResp
         ' When five responses are already waiting, a new one is dropped without notice, so a reply
         ' arriving while the queue is full is never seen by a caller.
-        If (RespQcount < RESP_Q_SIZE) Then
-            ResponseUbound(RespQin) = UBound(Response)
-            ' Each response is copied into a fixed row of 1001 bytes, so a response longer than
-            ' that raises an index error here.
-            For i As UInt32 = 0 To UBound(Response)
-                ResponseQueue(RespQin, i) = Response(i)
-            Next
+        SyncLock ResponseQueue
+            If (RespQcount < RESP_Q_SIZE) Then
+                ResponseUbound(RespQin) = UBound(Response)
+                ' Each response is copied into a fixed row of 1001 bytes, so a response longer than
+                ' that raises an index error here.
+                For i As UInt32 = 0 To UBound(Response)
+                    ResponseQueue(RespQin, i) = Response(i)
+                Next
 
-            ' adjust queue pointers
-            RespQcount += 1
-            RespQin += 1
-            If RespQin = RESP_Q_SIZE Then RespQin = 0
-        End If
+                ' adjust queue pointers
+                RespQcount += 1
+                RespQin += 1
+                If RespQin = RESP_Q_SIZE Then RespQin = 0
+            End If
+        End SyncLock
     End Sub
 
     Public Function SelectProgrammer(ByVal AddressUB As Byte) As UInt32
@@ -381,6 +383,13 @@ Public Class MPQ_API
             ' which is STS_SUCCESS.
             ResponseFlag = False
 
+            ' drop replies that arrived late for earlier commands
+            SyncLock ResponseQueue
+                RespQin = 0
+                RespQout = 0
+                RespQcount = 0
+            End SyncLock
+
             ' send the command
             MyComm.PostCommand(command, CmdLength)
 
@@ -406,17 +415,18 @@ Public Class MPQ_API
                 Exit Function
             End If
         Loop
-        ' Takes the oldest queued response, so replies are matched to commands only by arrival
-        ' order.
-        ReDim ResponseBuf(ResponseUbound(RespQout))
-        For Cursor = 0 To ResponseUbound(RespQout)
-            ResponseBuf(Cursor) = ResponseQueue(RespQout, Cursor)
-        Next
+        ' Takes the oldest response queued since the command was sent.
+        SyncLock ResponseQueue
+            ReDim ResponseBuf(ResponseUbound(RespQout))
+            For Cursor = 0 To ResponseUbound(RespQout)
+                ResponseBuf(Cursor) = ResponseQueue(RespQout, Cursor)
+            Next
 
-        ' adjust queue pointers
-        RespQcount -= 1
-        RespQout += 1
-        If (RespQout = RESP_Q_SIZE) Then RespQout = 0
+            ' adjust queue pointers
+            RespQcount -= 1
+            RespQout += 1
+            If (RespQout = RESP_Q_SIZE) Then RespQout = 0
+        End SyncLock
 
         MPQ_Response = STS_SUCCESS
 

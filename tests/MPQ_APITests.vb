@@ -32,6 +32,9 @@ Public Class MPQ_APITests
         Api.Open(Programmer.PortName)
         Assert.Equal(CUInt(MPQ.STS_SUCCESS), Api.SelectProgrammer(1))
         Assert.Equal(CUInt(MPQ.STS_COMM_RCV_TIMEOUT), Api.SelectProgrammer(2))
+        ' address 2 answers after the timeout; its late reply is not taken for the next command's
+        Api.Comm_Response({2, &H80, 0, 1, 0})
+        Assert.Equal(CUInt(MPQ.STS_SUCCESS), Api.SelectProgrammer(1))
     End Sub
 
     <Fact>
