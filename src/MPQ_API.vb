@@ -481,57 +481,56 @@ Public Class MPQ_API
     Public Function StatusDecode(ByVal statusUB As Byte) As String
         Dim Mystatus As String
 
-        ' Case values match the PSTS_ constants above, so the two lists have to change together.
         Select Case statusUB
-            Case &H0
+            Case PSTS_DONE
                 Mystatus = "Done"
-            Case &H1
+            Case PSTS_PGM
                 Mystatus = "Programming"
-            Case &H2
+            Case PSTS_VFY
                 Mystatus = "Verifying"
-            Case &H3
+            Case PSTS_WFP
                 Mystatus = "Waiting for Power"
-            Case &H4
+            Case PSTS_VCC_OK
                 Mystatus = "VCC OK"
-            Case &H5
+            Case PSTS_DISABLED
                 Mystatus = "Disabled"
-            Case &H6
+            Case PSTS_READ
                 Mystatus = "Reading Device"
-            Case &H7
+            Case PSTS_CKSM
                 Mystatus = "Checksum"
-            Case &H8
+            Case PSTS_EEPROM
                 Mystatus = "Programming EEPROM"
-            Case &H9
+            Case PSTS_EEPROM_VFY
                 Mystatus = "Verifying EEPROM"
-            Case &HA
+            Case PSTS_RECONFIGURE
                 Mystatus = "Reconfiguring"
-            Case &H10
+            Case PSTS_F_PWR
                 Mystatus = "Failed - No Power"
-            Case &H11
+            Case PSTS_F_TO
                 Mystatus = "Failed - Device Timeout"
-            Case &H12
+            Case PSTS_F_VFY
                 Mystatus = "Verify Fail"
-            Case &H13
+            Case PSTS_F_ID
                 Mystatus = "Device ID Failed"
-            Case &H14
+            Case PSTS_F_VCC
                 Mystatus = "Failed - VCC Present"
-            Case &H15
+            Case PSTS_F_OCD
                 Mystatus = "Failed - OCD Comm"
-            Case &H16
+            Case PSTS_F_RESET
                 Mystatus = "Fail - Reset Asserted"
-            Case &H17
+            Case PSTS_F_COUNTEXP
                 Mystatus = "Failed - Count Expired"
-            Case &H18
+            Case PSTS_F_VFY_EEPROM
                 Mystatus = "EEPROM Verify Failed"
-            Case &H19
+            Case PSTS_F_FUSES
                 Mystatus = "Fuse Verify Fail"
-            Case &H1A
+            Case PSTS_F_LOCKBITS
                 Mystatus = "Lock Bits Verify Fail"
-            Case &H1B
+            Case PSTS_F_PGMMODE
                 Mystatus = "Serial Comm Failed"
-            Case &H1C
+            Case PSTS_F_READPROT
                 Mystatus = "Read Protected"
-            Case &H1D
+            Case PSTS_F_BADIMAGE
                 Mystatus = "Bad Image"
             Case Else
                 Mystatus = "UNKNOWN"
