@@ -201,7 +201,7 @@ Public Class MPQ_API
         Dim BufIdx As UInt16
         Dim DataIdx As UInt16
 
-        Dim BufferUL As UInt32
+        Dim Status As UInt32
         Dim MyCommand(256) As Byte
         Dim Cursor(4) As Byte
 
@@ -234,25 +234,25 @@ Public Class MPQ_API
 
         ' BufIdx is now 9 plus LengthUB, the number of bytes to send; the 257-byte buffer holds at
         ' most 248 data bytes.
-        BufferUL = MPQ_Command(MyCommand, BufIdx)
+        Status = MPQ_Command(MyCommand, BufIdx)
 
-        If BufferUL = STS_SUCCESS Then
-            BufferUL = MPQ_Response(1000)
-            If (BufferUL = STS_SUCCESS) Then
+        If Status = STS_SUCCESS Then
+            Status = MPQ_Response(1000)
+            If (Status = STS_SUCCESS) Then
                 ' verify response
                 If UBound(ResponseBuf) <> 2 Then
-                    BufferUL = STS_CMD_RESP_LENGTH
+                    Status = STS_CMD_RESP_LENGTH
                 ElseIf ResponseBuf(0) <> ProgrammerAddressUB Then
-                    BufferUL = STS_RESP_ADDRESS
+                    Status = STS_RESP_ADDRESS
                 ElseIf ResponseBuf(1) <> RESP_OVERLAY_DATA Then
-                    BufferUL = STS_CMD_RESP_ID
+                    Status = STS_CMD_RESP_ID
                 ElseIf ResponseBuf(2) <> STS_SUCCESS Then
-                    BufferUL = STS_PROGRAMMER_STATUS_BASE + ResponseBuf(2)
+                    Status = STS_PROGRAMMER_STATUS_BASE + ResponseBuf(2)
                 End If
             End If
         End If
 
-        OverlayData = BufferUL
+        OverlayData = Status
     End Function
 
     Public Function Program(ByVal ImageUB As Byte) As UInt32
