@@ -203,7 +203,7 @@ Public Class MPQ_API
 
         Dim Status As UInt32
         Dim MyCommand(256) As Byte
-        Dim Cursor(4) As Byte
+        Dim AddressBytes() As Byte
 
         ' build the command buffer
         MyCommand(0) = ProgrammerAddressUB
@@ -214,11 +214,11 @@ Public Class MPQ_API
         MyCommand(3) = MemorySpaceUB
 
         ' format the address
-        Cursor = BitConverter.GetBytes(AddressUL)
+        AddressBytes = BitConverter.GetBytes(AddressUL)
         BufIdx = 4
 
         For DataIdx = 0 To 3
-            MyCommand(BufIdx) = Cursor(DataIdx)
+            MyCommand(BufIdx) = AddressBytes(DataIdx)
             BufIdx = BufIdx + 1
         Next
 
