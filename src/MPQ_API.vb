@@ -397,7 +397,7 @@ Public Class MPQ_API
 
     End Function
 
-    Private Function MPQ_Response(ByVal RespTimer As UInt32) As Object
+    Private Function MPQ_Response(ByVal RespTimer As UInt32) As UInt32
 
         Dim TimeoutCount As UInt32
         Dim Cursor As UInt16
