@@ -379,8 +379,7 @@ Public Class MPQ_API
         If (MyComm.PortStatus <> 1) Then
             MPQ_Command = STS_PORT_NOT_OPEN
         Else
-            ' On this path the function value is never assigned and stays at its default of 0,
-            ' which is STS_SUCCESS.
+            MPQ_Command = STS_SUCCESS
             ResponseFlag = False
 
             ' drop replies that arrived late for earlier commands
